@@ -16,8 +16,12 @@ Module MainRu
 	Private enc As Text.Encoding = Text.Encoding.GetEncoding(932)
 
 	Private Sub Dba(ByVal DaStr As String)
+		If Dbm = True Then File.AppendAllText(DbFile, DaStr & vbCrLf, enc)
 	End Sub
 	Private Sub DbS(ByVal DaStr As String())
+		For Each DbL As String In DaStr
+			Dba(DbL)
+		Next
 	End Sub
 
 	<STAThread()>
@@ -191,16 +195,20 @@ Module MainRu
 
 			If ToPath.Length = 0 Then
 				Dba("無条件移動")
-				For LoopS = 0 To ClipFiles.Count - 1
+				For LoopS = 0 To newClpB.Length - 1
 					If (Control.ModifierKeys And Keys.End) = Keys.End Then
 						Dba("処理が中断されました")
 						Exit Sub
 					End If
 
-					Dim TMP As String = ClipFiles(LoopS).ToString
+					Dim TMP As String = newClpB(LoopS)
 
 					Dim Ffl() As String = TMP.Split(vbCr)
-					MoveFls(Ffl(0), Ffl(1))
+					If MoveFls(Ffl(0), Ffl(1)) = True Then
+						MvCnt += 1
+					Else
+						MvErCnt += 1
+					End If
 				Next
 				Dba("無条件移動で正常終了")
 				Exit Sub
