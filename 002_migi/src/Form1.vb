@@ -53,7 +53,7 @@ Public Class Form1
             If Reg Is Nothing Then
                 If MsgBox("このキーは現在存在しません" & vbLf & "キーを生成しますか？",
                           MsgBoxStyle.Question Or MsgBoxStyle.YesNo, "確認") = MsgBoxResult.Yes Then
-                    C = Microsoft.Win32.Registry.ClassesRoot.CreateSubKey(RegKey)
+                    C = Microsoft.Win32.Registry.ClassesRoot.CreateSubKey(RegKey & "\shell")
                     C.Close()
                 Else
                     Label2.Text = ""
