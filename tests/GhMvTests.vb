@@ -94,6 +94,15 @@ Public Class GhMvTests
     End Sub
 
     <Fact>
+    Public Sub G6_PathsThatContainNotAreMovedAndCompared()
+        Make("Notes/keep.txt", "same")
+        Dim Dup = Make("src/dup.txt", "same"), Note = Make("src/Note.txt", "n")
+        Assert.Equal({1, 0, 1, 0}, Run({Path.Combine(Root, "Notes")}, Dup, Note))
+        Assert.Equal({"Note.txt", "keep.txt"}, Names("Notes"))
+        Assert.Empty(Names("src"))
+    End Sub
+
+    <Fact>
     Public Sub NamesDropOrReplaceANumericIndexAndFindAFreeOne()
         Dim ID As Integer
         Assert.Equal("b.txt", MainRu.NoKak("b(2).txt", ID))

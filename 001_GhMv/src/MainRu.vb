@@ -74,8 +74,8 @@ Module MainRu
 						Dba(ToPath(LoopS))
 					Else
 						Dba("システム・排除：" & ToPath(LoopS))
-						' Entries are removed by overwriting them with "Not" and filtering that
-						' text out afterwards.
+						' Entries are removed by overwriting them with "Not" and dropping the
+						' entries equal to that text afterwards.
 						ToPath(LoopS) = "Not"			'Not に変更
 					End If
 				Next
@@ -83,7 +83,7 @@ Module MainRu
 
 
 			'排除フィルタ後
-			ToPath = Filter(ToPath, "Not", False)
+			ToPath = Array.FindAll(ToPath, Function(F) F <> "Not")
 			Dba("コピー先ディレクトリ内のファイル数(システム排除後) " & ToPath.Length.ToString)
 
 			Dim ClipFiles As New ArrayList
@@ -253,7 +253,7 @@ Module MainRu
 				End If
 			Next
 
-			ToPath2 = Filter(ToPath2, "Not", False)			'ファイル長の一致したデータだけのToPath2に置き換える
+			ToPath2 = Array.FindAll(ToPath2, Function(F) F <> "Not")			'ファイル長の一致したデータだけのToPath2に置き換える
 
 			Dba("ファイル長比較（クリップボード）")
 			Dba("ファイル長一致のデータ")
@@ -283,7 +283,7 @@ Module MainRu
 				End If
 			Next
 
-			newClpB = Filter(newClpB, "Not", False)
+			newClpB = Array.FindAll(newClpB, Function(F) F <> "Not")
 			Dba("単独ファイルの移動後")
 			DbS(newClpB)
 
@@ -987,7 +987,7 @@ RST:		'////////////////////////////////
 				End If
 			Next
 
-			Dta = Filter(Dta, "Not", False)
+			Dta = Array.FindAll(Dta, Function(F) F <> "Not")
 
 			For LoopC = 0 To Dta.Length - 1
 				Ffl2 = Dta(LoopC).Split(vbCr)
@@ -998,7 +998,7 @@ RST:		'////////////////////////////////
 				End If
 			Next
 
-			Dta = Filter(Dta, "Not", False)
+			Dta = Array.FindAll(Dta, Function(F) F <> "Not")
 
 			Dba("クリップボード内重複排除後のデータ")
 			DbS(Dta)
