@@ -59,15 +59,18 @@ Public Class MigiTests
         Registry.ClassesRoot.CreateSubKey("QztTest.File\shell\Bare")
         Assert.Equal({"拡張子指定", "ファイルとフォルダ"}, Window.ComboBox1.Items.Cast(Of String))
 
-        Assert.Empty(Change("QZT"))
-        Assert.Equal("HKEY_CLASSES_ROOT\QztTest.File\shell", Window.Label2.Text)
-        Assert.Equal({"edit=e %1"}, Listed())
-
         Using Box As New Dialogs("Yes")
             Window.ComboBox1.SelectedIndex = 1
         End Using
         Assert.Equal("HKEY_CLASSES_ROOT\AllFilesystemObjects\shell", Window.Label2.Text)
         Assert.False(Window.Button1.Enabled)
+        Window.ComboBox1.SelectedIndex = 0
+        Assert.Equal("", Window.Label2.Text)
+        Assert.Empty(Drop(Make("tool.exe")))
+
+        Assert.Empty(Change("QZT"))
+        Assert.Equal("HKEY_CLASSES_ROOT\QztTest.File\shell", Window.Label2.Text)
+        Assert.Equal({"edit=e %1"}, Listed())
     End Sub
 
     <Fact>

@@ -45,6 +45,7 @@ Public Class Form1
             Dim RegKey As String
             RegKey = MakeKeyStr()
             If ComboBox1.SelectedIndex = 0 And Trim(Label3.Text) = "" Then
+                Label2.Text = ""
                 Exit Sub
             End If
             Reg = Microsoft.Win32.Registry.ClassesRoot.OpenSubKey(RegKey, False)
