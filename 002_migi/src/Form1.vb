@@ -381,6 +381,9 @@ Conti:
     ''' the same definition twice therefore toggles the entry.
     ''' </summary>
     Private Function Tou2(ByVal Tgt As String, ByVal Tag As String) As Boolean
+        If Trim(Label2.Text) = "" Then
+            Return False
+        End If
         Dim i As Integer
         i = Len(Label2.Text)
         Dim j As Integer = Len(KeyBase)

@@ -66,6 +66,7 @@ Module main
         If Rkey Is Nothing = True Then Return False
 
         Dim nama As String() = Rkey.GetSubKeyNames
+        Rkey.Close()
 
         For I As Integer = 0 To nama.Length - 1
             MsgBox(nama(I))
