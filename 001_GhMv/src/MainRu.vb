@@ -506,6 +506,7 @@ NxtItm:
 
 	Public Function Hikaku(ByVal FileA As String, ByVal FileB As String, ByVal Cfg As Boolean) As Boolean
 		Cfg = False		'取り消しならTrue
+		Dim fl1 As FileStream = Nothing
 
 		'ファイルが同じかどうかチェック
 		Try
@@ -519,7 +520,7 @@ NxtItm:
 				Return False
 			End If
 
-			Dim fl1 As New FileStream(FileA, FileMode.Open, FileAccess.Read)
+			fl1 = New FileStream(FileA, FileMode.Open, FileAccess.Read)
 			Dim fl2 As New FileStream(FileB, FileMode.Open, FileAccess.Read)
 
 			Dim BytesA(), BytesB() As Byte, FBuf As Long
@@ -561,7 +562,8 @@ NxtItm:
 			fl2.Close()
 			Return True
 		Catch ex As Exception
-			'キャッチしたけど何もしないc(*´∀｀*)ﾆｶｯ☆
+			'二つ目のファイルが開けなかったときなど、一つ目のファイルを閉じる
+			If fl1 IsNot Nothing Then fl1.Close()
 			Return False
 		End Try
 
