@@ -351,14 +351,14 @@ Conti:
 
         Try
             Dim TouData As String = System.IO.File.ReadAllText(DataX, System.Text.Encoding.GetEncoding("Shift-Jis"))
-            Dim FileName As String = System.IO.Path.GetDirectoryName(DataX)
+            Dim DataDir As String = System.IO.Path.GetDirectoryName(DataX)
             Dim ExpStr() As String
             ExpStr = TouData.Split(vbTab)
             If ExpStr.Length <> 4 Then
                 ErrMsg("データが不正です")
                 Return False
             End If
-            TouData = System.IO.Path.Combine(FileName, ExpStr(3))
+            TouData = System.IO.Path.Combine(DataDir, ExpStr(3))
             ComboBox1.SelectedIndex = CInt(Val(ExpStr(1)))
             Label3.Text = ExpStr(2)
             ' This reload, after Label3 is set, points Label2 at the target shell key before Tou2

@@ -14,13 +14,13 @@ Module main
         Call Form.Firstset
         ' Arguments are rejoined with spaces so an unquoted path split at its spaces becomes one
         ' path again.
-        Dim Reg32 As String = Join(cmd, " ")
+        Dim CmdPath As String = Join(cmd, " ")
 
-        If IO.File.Exists(Reg32) Then
-            If IO.Path.GetExtension(Reg32) = ".rto" Then
+        If IO.File.Exists(CmdPath) Then
+            If IO.Path.GetExtension(CmdPath) = ".rto" Then
                 ' When AutoTou returns True the program ends without showing the form; otherwise
                 ' the dialog opens.
-                If Form.AutoTou(Reg32) Then Exit Sub
+                If Form.AutoTou(CmdPath) Then Exit Sub
             End If
         End If
 
@@ -28,12 +28,12 @@ Module main
 
     End Sub
 
-    Public Sub Touroku(ByVal RgKey As String, ByVal Tab As String, ByVal Taget As String)
+    Public Sub Touroku(ByVal RgKey As String, ByVal Tag As String, ByVal Taget As String)
 
         Try
 
             Dim regkey1 As Microsoft.Win32.RegistryKey
-            regkey1 = Microsoft.Win32.Registry.ClassesRoot.CreateSubKey(RgKey & "\" & Tab & "\" & "command")
+            regkey1 = Microsoft.Win32.Registry.ClassesRoot.CreateSubKey(RgKey & "\" & Tag & "\" & "command")
             ' The empty name sets the key's default value, which holds the command line to run.
             regkey1.SetValue("", Taget)
             'レジストリキーを閉じる
