@@ -889,13 +889,13 @@ RST:		'////////////////////////////////
 		Return ToR
 	End Function
 
-	Function QI(ByVal Dta As String(), ByVal Math As String) As Integer
+	Function QI(ByVal Dta As String(), ByVal MatchStr As String) As Integer
 
 		Dim LoopC As Integer
 		For LoopC = 0 To Dta.Length - 1
-			' This returns the first element that contains Math, not one equal to it. A hashed
+			' This returns the first element that contains MatchStr, not one equal to it. A hashed
 			' entry still contains its unhashed text, so it is found as well.
-			If InStr(1, Dta(LoopC), Math) <> 0 Then Return LoopC
+			If InStr(1, Dta(LoopC), MatchStr) <> 0 Then Return LoopC
 		Next
 
 		Return -1
@@ -954,9 +954,9 @@ RST:		'////////////////////////////////
 
 							Dba("比較" & Ttl(1) & " ⇒ " & LtF(1))
 
-							Dim Catiku As Boolean
+							Dim CfgSts As Boolean
 
-							If Hikaku(Ttl(1), LtF(1), Catiku) = True Then
+							If Hikaku(Ttl(1), LtF(1), CfgSts) = True Then
 								' The entry being examined is kept and each later identical file
 								' goes to the recycle bin, so one copy of each duplicate set
 								' survives.
@@ -978,7 +978,7 @@ RST:		'////////////////////////////////
 									Continue For				'ファイルを消ていただけない場合とか
 								End If
 							Else
-								If Catiku = True Then
+								If CfgSts = True Then
 									Dba("処理のキャンセル")
 									Exit Sub			'キャンセル
 								End If
