@@ -201,9 +201,7 @@ Module MainRu
 						Exit Sub
 					End If
 
-					Dim TMP As String = newClpB(LoopS)
-
-					Dim Ffl() As String = TMP.Split(vbCr)
+					Dim Ffl() As String = newClpB(LoopS).Split(vbCr)
 					If MoveFls(Ffl(0), Ffl(1)) = True Then
 						MvCnt += 1
 					Else
@@ -635,8 +633,7 @@ RST:		'////////////////////////////////
 		Dim PD, FD, ED As String	'fname, ext
 		PD = Path.GetDirectoryName(DataS)
 		FD = Path.GetFileNameWithoutExtension(DataS)
-		Dim tDS As String = FD
-		FD = NoKak(tDS)				'拡張子を消す,failced return No change
+		FD = NoKak(FD)				'拡張子を消す,failced return No change
 		ED = Path.GetExtension(DataS)
 
 		If FsIndex = -9 Then
@@ -885,8 +882,7 @@ RST:		'////////////////////////////////
 		End If
 
 		Dim Fiar() As String = Dat.Split(CChar(vbCr))
-		Dim ToR As String = Dat & "<Bcc>" & SyCode2(Fiar(Tpr)) & vbCr
-		Return ToR
+		Return Dat & "<Bcc>" & SyCode2(Fiar(Tpr)) & vbCr
 	End Function
 
 	Function QI(ByVal Dta As String(), ByVal MatchStr As String) As Integer
@@ -930,9 +926,9 @@ RST:		'////////////////////////////////
 					For LoopS = 0 To LLF.Length - 1
 						Dim ind As Integer = QI(Dta, LLF(LoopS))
 						If ind = -1 Then
-							Dba("あれ？" & CStr(LLF(LoopS)) & "???")
+							Dba("あれ？" & LLF(LoopS) & "???")
 						Else
-							Dta(ind) = PlsHash(CStr(LLF(LoopS)), False)
+							Dta(ind) = PlsHash(LLF(LoopS), False)
 						End If
 					Next
 
