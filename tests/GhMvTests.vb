@@ -41,7 +41,7 @@ Public Class GhMvTests
     End Function
 
     <Fact>
-    Public Sub G1_MovesTheClipboardFilesAndReportsTheCounts()
+    Public Sub MovesTheClipboardFilesAndReportsTheCounts()
         Make("dst/old.txt", "o")
         Dim A = Make("src/a.txt", "aaa"), B = Make("src/b.txt", "bbbb")
         Assert.Equal({2, 0, 0, 0}, Run({Path.Combine(Root, "dst")}, A, B))
@@ -50,7 +50,7 @@ Public Class GhMvTests
     End Sub
 
     <Fact>
-    Public Sub G2_NamesEachSourceFoldersGroupByTheFirstFreeIndex()
+    Public Sub NamesEachSourceFoldersGroupByTheFirstFreeIndex()
         Make("dst/a.txt", "old")
         Dim A = Make("src/a.txt", "new a"), B = Make("src/b.txt", "new b"), C = Make("src2/c(3).txt", "c")
         Assert.Equal({3, 0, 0, 0}, Run({Path.Combine(Root, "dst")}, A, B, C))
@@ -58,7 +58,7 @@ Public Class GhMvTests
     End Sub
 
     <Fact>
-    Public Sub G3_RecyclesAFileThatIsInTheFolderAndMovesALookalike()
+    Public Sub RecyclesAFileThatIsInTheFolderAndMovesALookalike()
         Dim Head As New String("x"c, 70000)
         Make("dst/keep.txt", "same")
         Make("dst/big.bin", Head & "1")
@@ -70,7 +70,7 @@ Public Class GhMvTests
     End Sub
 
     <Fact>
-    Public Sub G4_KeepsOneOfTheIdenticalClipboardFilesInAnEmptyFolder()
+    Public Sub KeepsOneOfTheIdenticalClipboardFilesInAnEmptyFolder()
         Directory.CreateDirectory(Path.Combine(Root, "dst"))
         Dim A = Make("src/a.txt", "aaa"), B = Make("src/b.txt", "aaa"), C = Make("src/c.txt", "cccc")
         Assert.Equal({2, 0, 1, 0}, Run({Path.Combine(Root, "dst")}, A, B, C))
@@ -79,7 +79,7 @@ Public Class GhMvTests
     End Sub
 
     <Fact>
-    Public Sub G5_TakesAFoldersTopFilesAndTheFolderOfAFileArgument()
+    Public Sub TakesAFoldersTopFilesAndTheFolderOfAFileArgument()
         Dim Here = Make("dst/here.txt", "h")
         Make("src/top.txt", "top")
         Make("src/sub/deep.txt", "deep")
@@ -94,7 +94,7 @@ Public Class GhMvTests
     End Sub
 
     <Fact>
-    Public Sub G6_PathsThatContainNotAreMovedAndCompared()
+    Public Sub PathsThatContainNotAreMovedAndCompared()
         Make("Notes/keep.txt", "same")
         Dim Dup = Make("src/dup.txt", "same"), Note = Make("src/Note.txt", "n")
         Assert.Equal({1, 0, 1, 0}, Run({Path.Combine(Root, "Notes")}, Dup, Note))

@@ -52,7 +52,7 @@ Public Class MigiTests
     End Function
 
     <Fact>
-    Public Sub M1_ListsTheVerbsWithACommandAndFollowsOpenWithProgids()
+    Public Sub ListsTheVerbsWithACommandAndFollowsOpenWithProgids()
         Registry.ClassesRoot.CreateSubKey(".qzt\OpenWithProgids").SetValue("QztTest.File", "")
         Registry.ClassesRoot.CreateSubKey("QztTest.File\shell\open\command").SetValue("", "o")
         Registry.ClassesRoot.CreateSubKey("QztTest.File\shell\edit\command").SetValue("", "e %1")
@@ -74,7 +74,7 @@ Public Class MigiTests
     End Sub
 
     <Fact>
-    Public Sub M2_AMissingKeyIsCreatedOnYesAndStopsOnNo()
+    Public Sub AMissingKeyIsCreatedOnYesAndStopsOnNo()
         Assert.Equal({"確認:このキーは現在存在しません" & vbLf & "キーを生成しますか？"}, Change("QZY", "Yes"))
         Assert.Equal("HKEY_CLASSES_ROOT\.qzy\shell", Window.Label2.Text)
         Assert.NotNull(Registry.ClassesRoot.OpenSubKey(".qzy\shell"))
@@ -86,7 +86,7 @@ Public Class MigiTests
     End Sub
 
     <Fact>
-    Public Sub M3_RegistersADroppedOrChosenProgramUnderATag()
+    Public Sub RegistersADroppedOrChosenProgramUnderATag()
         Registry.ClassesRoot.CreateSubKey(".qzr\shell")
         Change("QZR")
         Dim Tool = Make("tool.exe"), Other = Make("other.exe")
@@ -111,7 +111,7 @@ Public Class MigiTests
     End Sub
 
     <Fact>
-    Public Sub M4_RemovesTheSelectedVerbAfterYes()
+    Public Sub RemovesTheSelectedVerbAfterYes()
         Registry.ClassesRoot.CreateSubKey(".qzm\shell\gone\command").SetValue("", "g")
         Change("QZM")
         Window.ListView1.Items(0).Selected = True
@@ -129,7 +129,7 @@ Public Class MigiTests
     End Sub
 
     <Fact>
-    Public Sub M5_ADefinitionRegistersThenOffersRemovalAndRejectsBadData()
+    Public Sub ADefinitionRegistersThenOffersRemovalAndRejectsBadData()
         Make("tool.exe")
         Dim Definition = Make("def.rto", "登録テスト" & vbTab & "0" & vbTab & "qzd" & vbTab & "tool.exe")
         Using Box As New Dialogs("Yes", "OK")
